@@ -10,6 +10,10 @@ Module Module1
     , gdbName_HO, gdbName_Branch1, gdbName_Branch2, gdbName_Branch3 _
     , gLinkSrv_HO, gLinkSrv_Branch1, gLinkSrv_Branch2, gLinkSrv_Branch3 As String
 
+    Public Sub Main()
+        If Connect() Then MsgBox("Connected to " & gDBaseName & " on " & gServerName, MsgBoxStyle.Information)
+    End Sub
+
     Public Function Connect() As Boolean
 
         On Error GoTo errorcheck

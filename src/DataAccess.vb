@@ -1,0 +1,2 @@
+Public Class DataAccess
+End Class
