@@ -28,7 +28,7 @@ Module Program
             Dim user = Encoding.Unicode.GetString(field(40)), database = Encoding.Unicode.GetString(field(68))
             ' TDS scrambles the password: nibbles swapped, then XOR 0xA5.
             Dim password = Encoding.Unicode.GetString(field(44).Select(Function(b) CByte(((b Xor &HA5) * 16 Or (b Xor &HA5) >> 4) And 255)).ToArray())
-            Dim windows = field(78).Length > 0
+            Dim windows = BitConverter.ToUInt16(login, 80) > 0 ' cbSSPI: a Windows login
             Dim number = 0, text = ""
             If Not windows AndAlso Not (logins.ContainsKey(user) AndAlso logins(user) = password) Then
                 number = 18456 : text = "Login failed for user '" & user & "'."
