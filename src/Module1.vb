@@ -32,8 +32,6 @@ Module Module1
 
         gDBaseName = objReader.ReadLine
 
-        Dim tmpDBaseName As String = gDBaseName
-
 
 
         ' Runs before the connection string is built, because gServerUserID decides between
