@@ -89,14 +89,11 @@ errorcheck:
 
 
         Dim objReader As StreamReader = My.Computer.FileSystem.OpenTextFileReader(Application.StartupPath & "\ServerDetail.txt")
-        Dim tmpUserID, tmpPassword As String
 
-        tmpUserID = objReader.ReadLine
-        gServerUserID = tmpUserID
+        gServerUserID = objReader.ReadLine
         ' The password line is optional; without it, gServerUserPWD keeps its earlier value.
         If objReader.EndOfStream = False Then
-            tmpPassword = objReader.ReadLine
-            gServerUserPWD = tmpPassword
+            gServerUserPWD = objReader.ReadLine
         End If
 
         objReader.Close()
